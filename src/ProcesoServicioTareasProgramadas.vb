@@ -105,6 +105,8 @@ Public Class ProcesoServicioTareasProgramadas
 
                         Using ejecutaProceso As New EjecutaProcesoBatch
 
+                            ejecucionActual = ejecutaProceso
+
                             mensaje.AgregarContenido(String.Format("Inicia ejecución de tarea: {0}", unaTask.IdFuncion), TraceEventType.Verbose)
 
                             ejecutaProceso.Ejecutar(unaTask)
