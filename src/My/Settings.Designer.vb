@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("tareas@localhost")> _
+        Public ReadOnly Property DestinatariosMail() As String
+            Get
+                Return CType(Me("DestinatariosMail"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
