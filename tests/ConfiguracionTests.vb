@@ -5,23 +5,24 @@ Public Class ConfiguracionTests
 
     Private ReadOnly carpetaOriginal As String = Environment.CurrentDirectory
 
-    Private Shared Function CarpetaNueva() As String
+    ' Made by the README's command:
+    ' printf '%s' 'Server=[SERVIDOR];Database=[BASE];User Id=sa;Password=secreto' | openssl enc -aes-128-cbc -pbkdf2 -a -A -pass pass:clave
+    Friend Const ConnectionStringCifrado As String = "U2FsdGVkX192y/CTxgLltwqKSRTsQKftQzcliwuL6mssRfvY1TnV3ZTxfLYDKzMQcT9HCJPT2vG4HEltTcxSGbHAGYl2DYyqKumukyRv3xU="
+
+    Friend Shared Function CarpetaNueva() As String
         Dim carpeta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(carpeta)
-        Environment.CurrentDirectory = carpeta
         Return carpeta
     End Function
 
     <Fact>
     Public Sub LeerDescifraElConnectionStringYSinArchivoDaUnaConfiguracionVacia()
         Try
-            CarpetaNueva()
+            Environment.CurrentDirectory = CarpetaNueva()
             Assert.Null(ConfiguracionSerializacion.Leer().Bases)
 
-            ' Made by: printf '%s' 'Server=[SERVIDOR];Database=[BASE];User Id=sa;Password=secreto' |
-            '          openssl enc -aes-128-cbc -pbkdf2 -a -A -pass pass:clave
             File.WriteAllText("ServicioTareasProgramadas.Configuracion.xml",
-                "<Configuracion><ConnectionString>U2FsdGVkX192y/CTxgLltwqKSRTsQKftQzcliwuL6mssRfvY1TnV3ZTxfLYDKzMQcT9HCJPT2vG4HEltTcxSGbHAGYl2DYyqKumukyRv3xU=</ConnectionString>" &
+                "<Configuracion><ConnectionString>" & ConnectionStringCifrado & "</ConnectionString>" &
                 "<Servidor>127.0.0.1,1433</Servidor><Bases><string>Ventas</string></Bases><IntervaloEntreEjecuciones>5</IntervaloEntreEjecuciones></Configuracion>")
 
             Dim config As Configuracion = ConfiguracionSerializacion.Leer()
@@ -36,7 +37,7 @@ Public Class ConfiguracionTests
     <Fact>
     Public Sub GrabarRechazaUnArchivoExistenteSalvoConSobreEscribir()
         Try
-            CarpetaNueva()
+            Environment.CurrentDirectory = CarpetaNueva()
             ConfiguracionSerializacion.Grabar(New Configuracion With {.Servidor = "uno largo"}, False)
 
             Assert.Throws(Of ConfiguracionSerializacion.ArchivoConfiguracionYaExiste)(Sub() ConfiguracionSerializacion.Grabar(New Configuracion With {.Servidor = "dos"}, False))

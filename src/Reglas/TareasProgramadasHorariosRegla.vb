@@ -14,6 +14,7 @@ Namespace Reglas
             ' The rows are read fully into a DataTable before the Using block disposes the
             ' connection.
             Using connection As New SqlConnection(Configuracion.ConnectionStringResuelto(Base))
+                connection.Open()
                 Return _GetHorarios(connection)
             End Using
         End Function
