@@ -1,8 +1,9 @@
 Imports System.Data.SqlClient
+Imports System.Reflection
 Imports SqlServerSustituto
 
 ''' <summary>
-''' Passes of the service against the SQL Server stand-in, whose bases hold the schema.
+''' The service against the SQL Server stand-in, started and stopped as the host does it.
 ''' </summary>
 Public Class PasadaTests
 
@@ -16,36 +17,48 @@ Public Class PasadaTests
         Return servidor
     End Function
 
-    <Fact>
-    Public Sub UnaPasadaCorreLasTareasDebidasUnaVezLasSellaYEnviaElLogConElError()
-        Dim carpeta As String = ConfiguracionTests.CarpetaNueva()
-        Dim programa As String = Path.Combine(carpeta, "programa")
-        Directory.CreateDirectory(programa)
-        File.WriteAllText(Path.Combine(programa, "tarea.sh"), "#!/bin/sh" & vbLf & "echo ""$(pwd) $*"" >> salida.txt" & vbLf)
-        Process.Start("chmod", "+x " & Path.Combine(programa, "tarea.sh")).WaitForExit()
-
-        ' Each base has task 1 due today at midnight and task 2 due later today; Empresa2's program
-        ' is not there, and Empresa3 has no tables.
-        Dim servidor As Servidor = NuevoServidor(carpeta, "Empresa1", "Empresa2")
-        Dim hoy As Integer = (Today.DayOfWeek + 6) Mod 7 + 1
-        For Each base As String In {"Empresa1", "Empresa2"}
+    ''' <summary>
+    ''' Each base of conTablas gets task 1, due today at midnight, and task 2, due later today, whose
+    ''' program is programa/base.sh; the configuration file names all the bases.
+    ''' </summary>
+    Private Shared Function Preparar(carpeta As String, conTablas As String(), ParamArray bases As String()) As Servidor
+        Dim servidor As Servidor = NuevoServidor(carpeta, conTablas)
+        For Each base As String In conTablas
             servidor.Ejecutar(base, String.Format(
                 "INSERT INTO dbo.Empresas VALUES (1); INSERT INTO dbo.Usuarios VALUES ('ana', 'clave');" &
-                "INSERT INTO dbo.Parametros VALUES (1, 'EJECUTABLETAREAPROGRAMADA', '{0}/{1}.sh');" &
+                "INSERT INTO dbo.Parametros VALUES (1, 'EJECUTABLETAREAPROGRAMADA', '{0}/programa/{1}.sh');" &
                 "INSERT INTO dbo.TareasProgramadas (IdTareaProgramada, IdFuncion, Usuario) VALUES (1, 'AHORA', 'ana'), (2, 'LUEGO', 'ana');" &
                 "INSERT INTO dbo.TareasProgramadasHorarios VALUES (1, {2}, '00:00:00'), (2, {2}, '23:59:59')",
-                programa, If(base = "Empresa1", "tarea", "falta"), hoy))
+                carpeta, base, (Today.DayOfWeek + 6) Mod 7 + 1))
         Next
+        Directory.CreateDirectory(Path.Combine(carpeta, "programa"))
+        Environment.CurrentDirectory = carpeta
+        ConfiguracionSerializacion.Grabar(New Configuracion With {.ConnectionString = ConfiguracionTests.ConnectionStringCifrado,
+                                                                  .Servidor = "127.0.0.1," & servidor.Puerto, .Bases = bases}, False)
+        Return servidor
+    End Function
 
-        Dim proceso As ProcesoServicioTareasProgramadas = Nothing
+    Private Shared Sub Programa(carpeta As String, base As String, cuerpo As String)
+        Dim archivo As String = Path.Combine(carpeta, "programa", base & ".sh")
+        File.WriteAllText(archivo, "#!/bin/sh" & vbLf & cuerpo & vbLf)
+        Process.Start("chmod", "+x " & archivo).WaitForExit()
+    End Sub
+
+    Private Shared Sub Llamar(servicio As ServicioTareasProgramadas, metodo As String, ParamArray argumentos As Object())
+        GetType(ServicioTareasProgramadas).GetMethod(metodo, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(servicio, argumentos)
+    End Sub
+
+    <Fact>
+    Public Sub ElServicioCorreUnaVezLasTareasDebidasLasSellaEnviaElLogYAlPararseTerminaElPrograma()
+        ' Empresa2's program is not there, and Empresa3 has no tables.
+        Dim carpeta As String = ConfiguracionTests.CarpetaNueva()
+        Dim servicio As New ServicioTareasProgramadas
         Try
-            Environment.CurrentDirectory = carpeta
-            ConfiguracionSerializacion.Grabar(New Configuracion With {.ConnectionString = ConfiguracionTests.ConnectionStringCifrado,
-                                                                      .Servidor = "127.0.0.1," & servidor.Puerto,
-                                                                      .Bases = {"Empresa1", "Empresa2", "Empresa3"}}, False)
+            Dim servidor As Servidor = Preparar(carpeta, {"Empresa1", "Empresa2"}, "Empresa1", "Empresa2", "Empresa3")
+            Programa(carpeta, "Empresa1", "echo ""$(pwd) $*"" >> salida.txt")
             Using smtp As New ServidorSmtp
-                proceso = ProcesoServicioTareasProgramadas.GetInstancia()
-                proceso.RunWorkerAsync()
+                Dim proceso As ProcesoServicioTareasProgramadas = ProcesoServicioTareasProgramadas.GetInstancia()
+                Llamar(servicio, "OnStart", New Object() {New String() {}})
 
                 Dim correo As String = smtp.Siguiente()
                 Assert.Contains("Ejecutando tarea: AHORA", correo)
@@ -55,17 +68,24 @@ Public Class PasadaTests
 
                 ' IntervaloEntreEjecuciones is 0, so more passes run meanwhile.
                 Threading.Thread.Sleep(2000)
-                Assert.Equal({programa & " /u ana /c clave /f AHORA"}, File.ReadAllLines(Path.Combine(programa, "salida.txt")))
+                Assert.Equal({Path.Combine(carpeta, "programa") & " /u ana /c clave /f AHORA"}, File.ReadAllLines(Path.Combine(carpeta, "programa", "salida.txt")))
                 Assert.Equal({1, 1}, {"Empresa1", "Empresa2"}.Select(Function(b) Sellada(servidor.Puerto, b)))
-            End Using
-        Finally
-            If proceso IsNot Nothing Then
-                proceso.CancelAsync()
-                ProcesoServicioTareasProgramadas.DisposeInstance()
-                Do While proceso.IsBusy
+
+                ' Task 2 comes due with a program that runs on; stopping the service ends it.
+                Programa(carpeta, "Empresa1", "touch corre" & vbLf & "exec sleep 60")
+                servidor.Ejecutar("Empresa1", "UPDATE dbo.TareasProgramadasHorarios SET HoraProgramada = '00:00:00'")
+                Dim reloj As Stopwatch = Stopwatch.StartNew()
+                Do Until File.Exists(Path.Combine(carpeta, "programa", "corre")) OrElse reloj.Elapsed.TotalSeconds > 10
                     Threading.Thread.Sleep(50)
                 Loop
-            End If
+                reloj.Restart()
+                Llamar(servicio, "OnStop")
+                Do While proceso.IsBusy AndAlso reloj.Elapsed.TotalSeconds < 10
+                    Threading.Thread.Sleep(50)
+                Loop
+                Assert.False(proceso.IsBusy)
+            End Using
+        Finally
             Environment.CurrentDirectory = carpetaOriginal
         End Try
     End Sub
