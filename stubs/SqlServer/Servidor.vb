@@ -121,7 +121,7 @@ Public Class Servidor
     End Sub
 
     ''' <summary>
-    ''' A parameter's TYPE_INFO and value: int, float, datetime or nvarchar.
+    ''' A parameter's TYPE_INFO and value: int, datetime or nvarchar, the types that the project sends.
     ''' </summary>
     Private Shared Function Valor(datos As Byte(), ByRef p As Integer) As Object
         Dim tipo As Byte = datos(p + 1)
@@ -138,9 +138,7 @@ Public Class Servidor
         If n = 0 Then Return DBNull.Value
         Select Case tipo
             Case &H26 ' INTN
-                Return If(n = 8, BitConverter.ToInt64(datos, i), If(n = 4, BitConverter.ToInt32(datos, i), If(n = 2, BitConverter.ToInt16(datos, i), datos(i))))
-            Case &H6D ' FLTN
-                Return If(n = 8, BitConverter.ToDouble(datos, i), BitConverter.ToSingle(datos, i))
+                Return If(n = 8, BitConverter.ToInt64(datos, i), BitConverter.ToInt32(datos, i))
             Case &H6F ' DATETIMN, 8 bytes: days since 1900-01-01 and 300ths of a second.
                 Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(datos, i)).AddMilliseconds(BitConverter.ToUInt32(datos, i + 4) * 10 / 3)
         End Select
