@@ -105,6 +105,35 @@ Public Class PasadaTests
     End Function
 
     <Fact>
+    Public Sub UnaTareaSelladaNoQuedaDebidaConElRelojDelServidorAdelantado()
+        ' The stand-in runs in a process of its own, its clock three hours ahead of this one's, and
+        ' the task is due at the server's present second.
+        Dim carpeta As String = ConfiguracionTests.CarpetaNueva()
+        Dim ahoraServidor As Date = Now.AddHours(3)
+        File.WriteAllText(Path.Combine(carpeta, "datos.sql"), String.Format(
+            "INSERT INTO dbo.Usuarios VALUES ('ana', 'clave'); INSERT INTO dbo.TareasProgramadas (IdTareaProgramada, IdFuncion, Usuario) VALUES (1, 'AHORA', 'ana');" &
+            "INSERT INTO dbo.TareasProgramadasHorarios VALUES (1, {0}, '{1:HH:mm:ss}')", (ahoraServidor.DayOfWeek + 6) Mod 7 + 1, ahoraServidor))
+        Dim inicio As New ProcessStartInfo("mono", String.Format("SqlServerSustituto.exe 0 ""{0}"" Empresa1=SqlServer/Esquema.sql ""Empresa1={0}.sql""", Path.Combine(carpeta, "datos"))) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
+        ' A POSIX TZ counts the hours west of UTC.
+        Dim adelanto As TimeSpan = TimeZoneInfo.Local.GetUtcOffset(Now) + TimeSpan.FromHours(3)
+        inicio.EnvironmentVariables("TZ") = String.Format("ADE{0}{1:hh\:mm}", If(adelanto < TimeSpan.Zero, "+", "-"), adelanto)
+        Using sustituto As Process = Process.Start(inicio)
+            Try
+                Dim config As New Configuracion With {.ConnectionString = "Server=[SERVIDOR];Database=[BASE];User Id=sa;Password=secreto",
+                                                      .Servidor = "127.0.0.1," & sustituto.StandardOutput.ReadLine().Split(","c).Last}
+                Dim regla As New TareasProgramadasRegla(config, "Empresa1")
+
+                regla.ActualizarUltimaFechaEjecucion(regla.GetTareas().Single())
+
+                Assert.Empty(regla.GetTareas())
+            Finally
+                sustituto.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetHorariosDevuelveLasFilasDeId0()
         Dim servidor As Servidor = NuevoServidor(ConfiguracionTests.CarpetaNueva(), "Empresa1")
         servidor.Ejecutar("Empresa1", "INSERT INTO dbo.TareasProgramadasHorarios VALUES (0, 3, '08:30:00'), (1, 3, '09:00:00')")

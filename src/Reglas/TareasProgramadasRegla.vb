@@ -33,8 +33,8 @@ Namespace Reglas
         End Function
 
         ''' <summary>
-        ''' Stamps the task with this machine's Now, not the server's GETDATE(). GetTareas compares
-        ''' scheduled times against this stored value.
+        ''' Stamps the task with the server's GETDATE(), not this machine's Now: GetTareas compares
+        ''' scheduled times on the server's clock against this stored value.
         ''' </summary>
         Public Sub ActualizarUltimaFechaEjecucion(tarea As TareaProgramada)
             Using connection As New SqlConnection(Configuracion.ConnectionStringResuelto(Base))
@@ -45,7 +45,7 @@ Namespace Reglas
                         Try
                             Dim sql As New TareasProgramadasSQL
 
-                            sql.ActualizarUltimaFechaEjecucion(connection, transaction, Base, tarea.IdTareaProgramada, Now)
+                            sql.ActualizarUltimaFechaEjecucion(connection, transaction, Base, tarea.IdTareaProgramada, sql.GetFechaServidor(connection, transaction))
 
                             transaction.Commit()
                         Catch

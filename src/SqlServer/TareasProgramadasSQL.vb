@@ -70,6 +70,15 @@ Namespace SqlServer
             End Using
         End Function
 
+        ''' <summary>
+        ''' The server's GETDATE(), the clock that GetTareas compares scheduled times against.
+        ''' </summary>
+        Public Function GetFechaServidor(connection As SqlConnection, transaction As SqlTransaction) As Date
+            Using Command As New SqlCommand("SELECT GETDATE()", connection, transaction)
+                Return CDate(Command.ExecuteScalar)
+            End Using
+        End Function
+
         Private Function GetUpdate([base] As String) As String
             Dim builder As New StringBuilder
             With builder
@@ -85,7 +94,7 @@ Namespace SqlServer
             params.Add(New SqlParameter("@idTareaProgramada", SqlDbType.Int))
             params("@idTareaProgramada").Value = idTareaProgramada
             ' SqlDbType.DateTime stores in steps of about 3 ms, so the saved value may differ
-            ' slightly from Now.
+            ' slightly from the one given.
             params.Add(New SqlParameter("@ultimaFechaEjecucion", SqlDbType.DateTime))
             params("@ultimaFechaEjecucion").Value = nuevaFechaEjecucion
         End Sub
