@@ -59,8 +59,11 @@ Public Class EjecutaProcesoBatch : Implements IEjecutorDeTareas
         Try
 
             If proceso IsNot Nothing Then
-                proceso.CloseMainWindow()
-                proceso.Kill()
+                ' Both throw on a process that has exited, which would skip Close and Dispose.
+                If Not proceso.HasExited Then
+                    proceso.CloseMainWindow()
+                    proceso.Kill()
+                End If
                 proceso.Close()
                 proceso.Dispose()
                 proceso = Nothing
