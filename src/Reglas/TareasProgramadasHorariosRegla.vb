@@ -6,8 +6,8 @@ Namespace Reglas
     Public Class TareasProgramadasHorariosRegla
         Inherits BaseReglas
 
-        Sub New(config As Configuracion, [base] As String)
-            MyBase.New(config, [base])
+        Sub New(config As Configuracion, base As String)
+            MyBase.New(config, base)
         End Sub
 
         Public Function GetHorarios() As IEnumerable(Of TareaProgramadaHorario)

@@ -6,8 +6,8 @@ Namespace Reglas
     Public Class TareasProgramadasRegla
         Inherits BaseReglas
 
-        Sub New(config As Configuracion, [base] As String)
-            MyBase.New(config, [base])
+        Sub New(config As Configuracion, base As String)
+            MyBase.New(config, base)
         End Sub
 
         Public Function GetTareas() As IEnumerable(Of TareaProgramada)

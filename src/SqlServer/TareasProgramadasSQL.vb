@@ -7,8 +7,8 @@ Namespace SqlServer
         ''' <summary>
         ''' Fill opens and closes a closed connection itself, and leaves an already open one open.
         ''' </summary>
-        Public Function GetTareas(connection As SqlConnection, [base] As String) As DataTable
-            Dim query As String = GetQuery([base])
+        Public Function GetTareas(connection As SqlConnection, base As String) As DataTable
+            Dim query As String = GetQuery(base)
 
             Try
                 Using adapter As New SqlDataAdapter(query, connection)
@@ -24,7 +24,7 @@ Namespace SqlServer
             End Try
         End Function
 
-        Private Function GetQuery([base] As String) As String
+        Private Function GetQuery(base As String) As String
             Dim builder As New StringBuilder
 
             With builder
@@ -40,10 +40,10 @@ Namespace SqlServer
                 ' A null last run becomes DATETIME 0, the base date, so a never-run task always
                 ' passes the ">" test.
                 .AppendFormatLine("     , ISNULL(T.UltimaFechaEjecucion, CONVERT(DATETIME, 0)) UltimaFechaEjecucionCalculada")
-                .AppendFormatLine("  FROM {0}.dbo.TareasProgramadas T", [base])
-                .AppendFormatLine(" INNER JOIN {0}.dbo.TareasProgramadasHorarios TH ON TH.IdTareaProgramada = T.IdTareaProgramada", [base])
-                .AppendFormatLine(" INNER JOIN {0}.dbo.Usuarios U ON U.Id = T.Usuario", [base])
-                .AppendFormatLine("  LEFT JOIN (SELECT P.IdParametro, P.ValorParametro FROM {0}.dbo.Parametros P INNER JOIN (SELECT TOP 1 IdEmpresa FROM {0}.dbo.Empresas) E ON E.IdEmpresa = P.IdEmpresa WHERE P.IdParametro = 'EJECUTABLETAREAPROGRAMADA') P ON P.IdParametro = P.IdParametro", [base])
+                .AppendFormatLine("  FROM {0}.dbo.TareasProgramadas T", base)
+                .AppendFormatLine(" INNER JOIN {0}.dbo.TareasProgramadasHorarios TH ON TH.IdTareaProgramada = T.IdTareaProgramada", base)
+                .AppendFormatLine(" INNER JOIN {0}.dbo.Usuarios U ON U.Id = T.Usuario", base)
+                .AppendFormatLine("  LEFT JOIN (SELECT P.IdParametro, P.ValorParametro FROM {0}.dbo.Parametros P INNER JOIN (SELECT TOP 1 IdEmpresa FROM {0}.dbo.Empresas) E ON E.IdEmpresa = P.IdEmpresa WHERE P.IdParametro = 'EJECUTABLETAREAPROGRAMADA') P ON P.IdParametro = P.IdParametro", base)
                 ' DiaSemana is unqualified and resolves against the joined tables.
                 .AppendFormatLine(" WHERE DiaSemana = DATEPART(dw, GETDATE())")
                 ' Due means today's slot is after the last run and not after now. With last run
@@ -62,8 +62,8 @@ Namespace SqlServer
         ''' <summary>
         ''' Returns the rows affected, which is 0 when the id does not exist.
         ''' </summary>
-        Public Function ActualizarUltimaFechaEjecucion(connection As SqlConnection, transaction As SqlTransaction, [base] As String, idTareaProgramada As Integer, nuevaFechaEjecucion As Date) As Int32
-            Using Command As New SqlCommand(GetUpdate([base]), connection, transaction)
+        Public Function ActualizarUltimaFechaEjecucion(connection As SqlConnection, transaction As SqlTransaction, base As String, idTareaProgramada As Integer, nuevaFechaEjecucion As Date) As Int32
+            Using Command As New SqlCommand(GetUpdate(base), connection, transaction)
                 CargaParametrosUpdate(Command.Parameters, idTareaProgramada, nuevaFechaEjecucion)
 
                 Return Command.ExecuteNonQuery
@@ -79,10 +79,10 @@ Namespace SqlServer
             End Using
         End Function
 
-        Private Function GetUpdate([base] As String) As String
+        Private Function GetUpdate(base As String) As String
             Dim builder As New StringBuilder
             With builder
-                .AppendFormatLine("UPDATE {0}.dbo.TareasProgramadas", [base])
+                .AppendFormatLine("UPDATE {0}.dbo.TareasProgramadas", base)
                 .AppendFormatLine("   SET UltimaFechaEjecucion = @ultimaFechaEjecucion")
                 .AppendFormatLine(" WHERE IdTareaProgramada = @idTareaProgramada")
             End With

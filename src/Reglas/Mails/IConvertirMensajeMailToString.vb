@@ -3,6 +3,6 @@ Namespace Reglas.Mails
         ''' <summary>
         ''' nivel is the least severe TraceEventType the output should include.
         ''' </summary>
-        Function ToString([mm] As IMensajeMail, nivel As TraceEventType, conTimeStamp As Boolean) As String
+        Function ToString(mm As IMensajeMail, nivel As TraceEventType, conTimeStamp As Boolean) As String
     End Interface
 End Namespace
