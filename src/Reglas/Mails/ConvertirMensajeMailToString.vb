@@ -1,5 +1,3 @@
-Imports Brivitia.ServicioTareasProgramadas.Proceso.Reglas.Mails
-
 Namespace Reglas.Mails
     Public Class ConvertirMensajeMailToString
         Implements IConvertirMensajeMailToString
@@ -45,7 +43,7 @@ Namespace Reglas.Mails
         ''' The explicit interface member forwards to the Friend overload so both produce identical
         ''' output.
         ''' </summary>
-        Private Function IConvertirMensajeMailToString_ToString(mm As IMensajeMail, nivel As System.Diagnostics.TraceEventType, conTimeStamp As Boolean) As String Implements Brivitia.ServicioTareasProgramadas.Proceso.Reglas.Mails.IConvertirMensajeMailToString.ToString
+        Private Function IConvertirMensajeMailToString_ToString(mm As IMensajeMail, nivel As TraceEventType, conTimeStamp As Boolean) As String Implements IConvertirMensajeMailToString.ToString
             Return Me.ToString(mm, nivel, conTimeStamp)
         End Function
     End Class
