@@ -152,7 +152,7 @@ Public Class ProcesoServicioTareasProgramadas
     End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If (disposing AndAlso ejecucionActual IsNot Nothing) Then
+        If disposing AndAlso ejecucionActual IsNot Nothing Then
             ejecucionActual.Dispose()
         End If
         MyBase.Dispose(disposing)

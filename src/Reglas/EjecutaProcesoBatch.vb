@@ -34,7 +34,7 @@ Public Class EjecutaProcesoBatch : Implements IEjecutorDeTareas
             proceso.StartInfo.FileName = fileInfo.FullName
             proceso.StartInfo.Arguments = parametros.ToString
 
-            My.Application.Log.WriteEntry(String.Format("Comienza ejecución de tarea programada"), TraceEventType.Verbose)
+            My.Application.Log.WriteEntry("Comienza ejecución de tarea programada", TraceEventType.Verbose)
             My.Application.Log.WriteEntry(String.Format("    Working Directory: {0}", proceso.StartInfo.WorkingDirectory), TraceEventType.Verbose)
             My.Application.Log.WriteEntry(String.Format("            File Name: {0}", proceso.StartInfo.FileName), TraceEventType.Verbose)
             ' The password is masked only in the log. The real arguments still carry it.
