@@ -14,7 +14,7 @@ Friend Class Sesion
     Private ReadOnly conexion As SqliteConnection
     Private ReadOnly adjuntas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private primerDia As Integer = 7
-    Private t As List(Of String), i As Integer
+    Private sentenciaActual As List(Of String), posicion As Integer
 
     Public Sub New(carpeta As String, base As String)
         Me.carpeta = carpeta
@@ -53,8 +53,8 @@ Friend Class Sesion
             Correr(sentencia.Skip(3).ToList, parametros, w)
             Return
         End If
-        t = sentencia
-        i = 0
+        sentenciaActual = sentencia
+        posicion = 0
         Using comando As New SqliteCommand(String.Join(" ", Nivel()), conexion)
             For Each parametro As KeyValuePair(Of String, Object) In parametros
                 Dim valor As Object = parametro.Value
@@ -133,33 +133,33 @@ Friend Class Sesion
     End Sub
 
     ''' <summary>
-    ''' Translates the symbols from i up to the ")" that closes this level, or the end.
+    ''' Translates the symbols from posicion up to the ")" that closes this level, or the end.
     ''' </summary>
     Private Function Nivel() As List(Of String)
         Dim piezas As New List(Of String), limite As String = Nothing
-        Do While i < t.Count AndAlso t(i) <> ")"
-            Dim simbolo As String = t(i), nombre As String = t(i).ToUpperInvariant
-            i += 1
-            If i < t.Count AndAlso t(i) = "(" AndAlso {"GETDATE", "ISNULL", "CONVERT", "DATEPART"}.Contains(nombre) Then
-                i += 1
+        Do While posicion < sentenciaActual.Count AndAlso sentenciaActual(posicion) <> ")"
+            Dim simbolo As String = sentenciaActual(posicion), nombre As String = sentenciaActual(posicion).ToUpperInvariant
+            posicion += 1
+            If posicion < sentenciaActual.Count AndAlso sentenciaActual(posicion) = "(" AndAlso {"GETDATE", "ISNULL", "CONVERT", "DATEPART"}.Contains(nombre) Then
+                posicion += 1
                 Dim argumentos As New List(Of String) From {""}
                 For Each pieza As String In Nivel()
                     If pieza = "," Then argumentos.Add("") Else argumentos(argumentos.Count - 1) &= " " & pieza
                 Next
-                i += 1
+                posicion += 1
                 piezas.Add(Funcion(nombre, argumentos.Select(Function(a) a.Trim).ToList))
             ElseIf simbolo = "(" Then
                 piezas.Add("(" & String.Join(" ", Nivel()) & ")")
-                i += 1
+                posicion += 1
             ElseIf nombre = "TOP" Then
-                limite = t(i)
-                i += 1
-            ElseIf i + 2 < t.Count AndAlso t(i) = "." AndAlso t(i + 1).ToUpperInvariant = "DBO" AndAlso t(i + 2) = "." Then
-                piezas.Add(Adjuntar(simbolo) & "." & t(i + 3))
-                i += 4
-            ElseIf nombre = "DBO" AndAlso i < t.Count AndAlso t(i) = "." Then
-                i += 1
-            ElseIf simbolo = "+" AndAlso (EsTexto(piezas.LastOrDefault) OrElse (i < t.Count AndAlso EsTexto(t(i)))) Then
+                limite = sentenciaActual(posicion)
+                posicion += 1
+            ElseIf posicion + 2 < sentenciaActual.Count AndAlso sentenciaActual(posicion) = "." AndAlso sentenciaActual(posicion + 1).ToUpperInvariant = "DBO" AndAlso sentenciaActual(posicion + 2) = "." Then
+                piezas.Add(Adjuntar(simbolo) & "." & sentenciaActual(posicion + 3))
+                posicion += 4
+            ElseIf nombre = "DBO" AndAlso posicion < sentenciaActual.Count AndAlso sentenciaActual(posicion) = "." Then
+                posicion += 1
+            ElseIf simbolo = "+" AndAlso (EsTexto(piezas.LastOrDefault) OrElse (posicion < sentenciaActual.Count AndAlso EsTexto(sentenciaActual(posicion)))) Then
                 piezas.Add("||")
             Else
                 piezas.Add(simbolo)
@@ -173,25 +173,25 @@ Friend Class Sesion
         Return pieza IsNot Nothing AndAlso (pieza.StartsWith("'") OrElse pieza.EndsWith(" AS TEXT)"))
     End Function
 
-    Private Function Funcion(nombre As String, a As List(Of String)) As String
+    Private Function Funcion(nombre As String, argumentos As List(Of String)) As String
         Select Case nombre
             Case "GETDATE"
                 Return "datetime('now', 'localtime')"
             Case "ISNULL"
-                Return "IFNULL(" & a(0) & ", " & a(1) & ")"
+                Return "IFNULL(" & argumentos(0) & ", " & argumentos(1) & ")"
             Case "DATEPART" ' dw, numbered from the day that SET DATEFIRST gives.
-                Return String.Format("((CAST(strftime('%w', {0}) AS INTEGER) + 7 - {1}) % 7 + 1)", a(1), primerDia)
+                Return String.Format("((CAST(strftime('%w', {0}) AS INTEGER) + 7 - {1}) % 7 + 1)", argumentos(1), primerDia)
         End Select
-        Select Case a(0).Split(" "c)(0).ToUpperInvariant
+        Select Case argumentos(0).Split(" "c)(0).ToUpperInvariant
             Case "DATE"
-                Return "date(" & a(1) & ")"
+                Return "date(" & argumentos(1) & ")"
             Case "DATETIME" ' A number counts days from the base date 1900-01-01.
-                If IsNumeric(a(1)) Then Return "datetime('1900-01-01', '" & a(1) & " days')"
-                Return "datetime(" & a(1) & ")"
+                If IsNumeric(argumentos(1)) Then Return "datetime('1900-01-01', '" & argumentos(1) & " days')"
+                Return "datetime(" & argumentos(1) & ")"
             Case "VARCHAR", "NVARCHAR"
-                Return "CAST(" & a(1) & " AS TEXT)"
+                Return "CAST(" & argumentos(1) & " AS TEXT)"
         End Select
-        Return "CAST(" & a(1) & " AS " & a(0) & ")"
+        Return "CAST(" & argumentos(1) & " AS " & argumentos(0) & ")"
     End Function
 
     ''' <summary>
